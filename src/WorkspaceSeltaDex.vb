@@ -56,12 +56,12 @@ Public Class WorkspaceSeltaDex
             If _layout Is Nothing Then
                 ' This canvas setup is repeated word for word in the results workspace; change
                 ' both together.
-                _layout = New SimpleWorkspaceLayout(New Guid(Constants.Palette3D), "DATACUBIST3DPALETTE")
+                _layout = New SimpleWorkspaceLayout(New Guid(Datacubist.simplebim.Editor.Desktop.Common.Constants.Palette3D), "DATACUBIST3DPALETTE")
                 _layout.CanvasConfiguration.Add("USECUSTOMCONFIGURATIONS")
                 _layout.CanvasConfiguration.Add("BUCKETTYPE", "CONTAINER")
                 _layout.CanvasConfiguration.Add("NUMBEROFVIEWPORTS", "1")
                 _layout.CanvasConfiguration.Add("SPECIALFIRSTBUCKET")
-                _layout.CanvasConfiguration.Add("RENDERERTYPE", Constants.Palette3DName)
+                _layout.CanvasConfiguration.Add("RENDERERTYPE", Datacubist.simplebim.Editor.Desktop.Common.Constants.Palette3DName)
                 _layout.CanvasConfiguration.Add("ENABLELANDINGZONE")
 
                 _layout.CanvasConfiguration.Add("SPEAK", "ON_HIDDEN")

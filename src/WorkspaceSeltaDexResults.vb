@@ -50,12 +50,12 @@ Public Class WorkspaceSeltaDexResults
     Public ReadOnly Property Layout As WorkspaceLayoutBase Implements IWorkspaceModule.Layout
         Get
             If _layout Is Nothing Then
-                _layout = New SimpleWorkspaceLayout(New Guid(Constants.Palette3D), "DATACUBIST3DPALETTE")
+                _layout = New SimpleWorkspaceLayout(New Guid(Datacubist.simplebim.Editor.Desktop.Common.Constants.Palette3D), "DATACUBIST3DPALETTE")
                 _layout.CanvasConfiguration.Add("USECUSTOMCONFIGURATIONS")
                 _layout.CanvasConfiguration.Add("BUCKETTYPE", "CONTAINER")
                 _layout.CanvasConfiguration.Add("NUMBEROFVIEWPORTS", "1")
                 _layout.CanvasConfiguration.Add("SPECIALFIRSTBUCKET")
-                _layout.CanvasConfiguration.Add("RENDERERTYPE", Constants.Palette3DName)
+                _layout.CanvasConfiguration.Add("RENDERERTYPE", Datacubist.simplebim.Editor.Desktop.Common.Constants.Palette3DName)
                 _layout.CanvasConfiguration.Add("ENABLELANDINGZONE")
 
                 _layout.CanvasConfiguration.Add("SPEAK", "ON_HIDDEN")
