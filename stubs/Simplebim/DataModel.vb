@@ -772,7 +772,9 @@ Namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel.Helpers
 
         Private Function TryGet(Of T As CellValueBase)(column As Object, ByRef value As T) As Boolean
             Dim key As String
-            If TypeOf column Is ColumnBase Then
+            If column Is Nothing Then
+                Return False
+            ElseIf TypeOf column Is ColumnBase Then
                 key = DirectCast(column, ColumnBase).Key
             ElseIf TypeOf column Is IdentityBase Then
                 key = DirectCast(column, IdentityBase).Key
