@@ -23,9 +23,9 @@ Public Class ColorLookUpTableItem
 
         ' These ranges are negative when a channel of the end colour is lower than the same
         ' channel of the start colour.
-        _RRange = endColor.R - startColor.R
-        _GRange = endColor.G - startColor.G
-        _BRange = endColor.B - startColor.B
+        _RRange = CInt(endColor.R) - startColor.R
+        _GRange = CInt(endColor.G) - startColor.G
+        _BRange = CInt(endColor.B) - startColor.B
 
         ' With a single item the step is the whole 0..1 scale, which avoids dividing by zero. With
         ' 5 items the factor is 0.25, so the band edges are 0, 0.25, 0.5, 0.75 and 1.

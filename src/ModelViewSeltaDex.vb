@@ -3041,6 +3041,8 @@ Public Class ModelViewSeltaDex
 
 
         group.Tools.Add(_passwordInput)
+        _showPasswordChars = New RibbonCheckBox("Login_ShowPwd", "Show password")
+        group.Tools.Add(_showPasswordChars)
 
         _buttonLogin = New RibbonButton("LOGIN", "Login", RibbonButtonSize.Large, False, My.Resources.login_icon)
         _buttonLogin.ToolTipText = "\\Login to SeltaDex® for visualization"

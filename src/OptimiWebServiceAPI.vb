@@ -143,6 +143,7 @@ Class OptimiWebServiceAPI
                         serLogin = New DataContractJsonSerializer(GetType(LoginResult))
                         Dim resStream As Stream = response.GetResponseStream()
                         loginResult = CType(serLogin.ReadObject(resStream), LoginResult)
+                        response.Close()
                         If (loginResult IsNot Nothing) Then
 
 
@@ -335,6 +336,7 @@ Class OptimiWebServiceAPI
                 Dim resStream As Stream = response.GetResponseStream()
                 Dim sr As New StreamReader(resStream)
                 returnValue = sr.ReadToEnd()
+                response.Close()
 
                 success = True
             Else
@@ -484,6 +486,7 @@ Class OptimiWebServiceAPI
                         Dim resStream As Stream = response.GetResponseStream()
                         Dim sr As New StreamReader(resStream)
                         errorString = sr.ReadToEnd()
+                        response.Close()
 
                         Dim checkErrorStringForReturn As Boolean = False
                         Select Case (responseCode)
