@@ -293,9 +293,25 @@ Namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel
             Reference = New ReferenceValue(Me)
         End Sub
 
+        Private _name As String
+
         ''' <summary>The row's id in the model file it came from.</summary>
         Public ReadOnly Property Id As String
+
+        ''' <summary>The name the row was given, else the text of its table's first text column that has one.</summary>
         Public Property Name As String
+            Get
+                If _name IsNot Nothing Then Return _name
+                For Each column In Table.Columns.Where(Function(item) item.ColumnType = ColumnType.Simple)
+                    Dim text As String = Nothing
+                    If Helper.TryGetString(column, text) Then Return text
+                Next
+                Return Nothing
+            End Get
+            Set(value As String)
+                _name = value
+            End Set
+        End Property
         ''' <summary>Marked excluded from the model view by the user.</summary>
         Public Property IsExcluded As Boolean
         Public ReadOnly Property Table As Table

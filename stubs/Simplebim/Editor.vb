@@ -144,7 +144,8 @@ Namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel
     ''' <summary>
     ''' Reads the lines of a model file, tab-separated, where # starts a comment:
     ''' table KEY NAME [CLASSIFICATION...]; column TABLE KEY NAME TYPE [all]; row TABLE ID [NAME] [excluded];
-    ''' cell ROW COLUMN VALUE; box ROW XMIN YMIN ZMIN XMAX YMAX ZMAX (metres); units length UNIT.
+    ''' cell ROW COLUMN VALUE; box ROW XMIN YMIN ZMIN XMAX YMAX ZMAX (metres); units length UNIT;
+    ''' appearance ROW-OR-TABLE R G B [50] (the colour the host draws it in, 50 % transparent with 50).
     ''' TYPE is string, boolean, integer, double, reference, references (ids joined by commas) or
     ''' length:UNIT, area:UNIT, volume:UNIT with UNIT mm or m (mm2, m2, mm3, m3 alike).
     ''' </summary>
@@ -188,6 +189,10 @@ Namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel
                     _model.ReferenceGeometry.Actors.Add(actor)
                     FindRow(fields(1)).ReferenceGeometry.Add(actor.Key)
                 Case "units" : _model.Units.LengthUnit = New LengthUnit(ParseUnit(fields(2)))
+                Case "appearance"
+                    Dim appearance As New Appearance3D(Color.FromArgb(CInt(fields(2)), CInt(fields(3)), CInt(fields(4))),
+                                                       New Transparency(If(fields.Length > 5, TransparencyType.Percentage50, TransparencyType.None)))
+                    If _model.Tables.Contains(fields(1)) Then _model.Tables(fields(1)).Appearance3DOverride = appearance Else FindRow(fields(1)).Appearance3DOverride = appearance
                 Case Else : Return False
             End Select
             Return True
