@@ -786,38 +786,31 @@ Namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel.Helpers
             _row = row
         End Sub
 
+        ''' <summary>The row's value in the column of that key, column or identity, when it is a T.</summary>
+        Private Function Find(Of T As CellValueBase)(column As Object) As T
+            Dim key = If(TryCast(column, ColumnBase)?.Key, If(TryCast(column, IdentityBase)?.Key, TryCast(column, String)))
+            If key Is Nothing Then Return Nothing
+            Return TryCast(_row.Cells(key).Value, T)
+        End Function
+
         Private Function TryGet(Of T As CellValueBase)(column As Object, ByRef value As T) As Boolean
-            Dim key As String
-            If column Is Nothing Then
-                Return False
-            ElseIf TypeOf column Is ColumnBase Then
-                key = DirectCast(column, ColumnBase).Key
-            ElseIf TypeOf column Is IdentityBase Then
-                key = DirectCast(column, IdentityBase).Key
-            Else
-                key = CStr(column)
-            End If
-            value = TryCast(_row.Cells(key).Value, T)
+            value = Find(Of T)(column)
             Return value IsNot Nothing
         End Function
 
         Public Function TryGetString(column As Object, ByRef value As String) As Boolean
-            Dim stringValue As StringValue = Nothing
-            If Not TryGet(column, stringValue) Then Return False
-            value = stringValue.Value
+            Dim found = Find(Of StringValue)(column)
+            If found Is Nothing Then Return False
+            value = found.Value
             Return True
         End Function
 
         Public Function GetString(column As Object) As String
-            Dim value As String = Nothing
-            TryGetString(column, value)
-            Return value
+            Return Find(Of StringValue)(column)?.Value
         End Function
 
         Public Function GetStringValue(column As Object) As StringValue
-            Dim value As StringValue = Nothing
-            TryGet(column, value)
-            Return value
+            Return Find(Of StringValue)(column)
         End Function
 
         Public Function TryGetBooleanValue(column As Object, ByRef value As BooleanValue) As Boolean
@@ -825,9 +818,7 @@ Namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel.Helpers
         End Function
 
         Public Function GetBooleanValue(column As Object) As BooleanValue
-            Dim value As BooleanValue = Nothing
-            TryGet(column, value)
-            Return value
+            Return Find(Of BooleanValue)(column)
         End Function
 
         Public Function TryGetDoubleValue(column As Object, ByRef value As DoubleValue) As Boolean
@@ -839,9 +830,7 @@ Namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel.Helpers
         End Function
 
         Public Function GetMeasureValue(column As Object) As MeasureValue
-            Dim value As MeasureValue = Nothing
-            TryGet(column, value)
-            Return value
+            Return Find(Of MeasureValue)(column)
         End Function
 
         Public Function TryGetReferenceValue(column As Object, ByRef value As ReferenceValue) As Boolean
@@ -854,12 +843,10 @@ Namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel.Helpers
 
         ''' <summary>The rows that a reference or a reference list of the row points at.</summary>
         Public Function TryGetReferencedRows(column As Object, ByRef rows As RowCollection) As Boolean
-            Dim list As ReferenceValueList = Nothing
-            Dim reference As ReferenceValue = Nothing
-            If Not TryGet(column, list) Then
-                If Not TryGet(column, reference) Then Return False
-                list = New ReferenceValueList({reference})
-            End If
+            Dim list = Find(Of ReferenceValueList)(column)
+            Dim reference = Find(Of ReferenceValue)(column)
+            If list Is Nothing AndAlso reference Is Nothing Then Return False
+            If list Is Nothing Then list = New ReferenceValueList({reference})
             rows = New RowCollection
             rows.Merge(list.Rows(_row.Model))
             Return rows.Count > 0
