@@ -101,7 +101,7 @@ Module Program
             Case "group"
                 Dim editor = DirectCast(_view.ModelView, ModelViewEditorBase)
                 Dim tool = ToolsOf(editor.RibbonGroups).FirstOrDefault(Function(item) item.Item1.Key = rest)
-                If tool.Item1 IsNot Nothing AndAlso Not Press(tool) Then Return
+                If tool IsNot Nothing AndAlso Not Press(tool) Then Return
                 Console.WriteLine(If(editor.ClickRibbonTool(rest), "handled", "not handled"))
             Case "text"
                 FindTool(Of RibbonTextBox)(parts(0)).Text = If(parts.Length > 1, parts(1), String.Empty)

@@ -21,7 +21,6 @@ Namespace Datacubist.simplebim.Developer.Core.DataCube.DataModelView
     Public Class ModelView
         Protected _model As Model
         Private _inScopeTables As ModelViewInscopeTableCollection
-        Private _eventsSuspended As Boolean
 
         Public Event ModelReloaded(source As ModelView, e As ModelViewReloadEventArgs)
 
@@ -59,10 +58,6 @@ Namespace Datacubist.simplebim.Developer.Core.DataCube.DataModelView
         Public ReadOnly Property RowAppearances As New Dictionary(Of Row, Appearance3D)
 
         Public ReadOnly Property IsSuspendedEvents As Boolean
-            Get
-                Return _eventsSuspended
-            End Get
-        End Property
 
         ''' <summary>The host loads a model into the view.</summary>
         Public Sub LoadModel(model As Model)
@@ -129,11 +124,11 @@ Namespace Datacubist.simplebim.Developer.Core.DataCube.DataModelView
         End Function
 
         Public Sub SuspendEvents(suspend As Boolean)
-            _eventsSuspended = suspend
+            _IsSuspendedEvents = suspend
         End Sub
 
         Public Sub ResumeEvents(raise As Boolean)
-            _eventsSuspended = False
+            _IsSuspendedEvents = False
         End Sub
     End Class
 
