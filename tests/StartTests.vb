@@ -11,4 +11,19 @@ Public Class StartTests
         Assert.Contains("Workspace: SeltaDex" & Environment.NewLine, output)
     End Sub
 
+    <Fact>
+    Public Sub AModelFileWithoutBeamColumnMemberOrPartTablesOpensAndIsPopulated()
+        Dim model = IO.Path.Combine(Host.NewFolder(), "walls.model")
+        IO.File.WriteAllLines(model, {
+            "table|IFC4:IfcMaterial|Material", "column|IFC4:IfcMaterial|IFC4:IfcMaterial.Name|Name|string",
+            "row|IFC4:IfcMaterial|M1", "cell|M1|IFC4:IfcMaterial.Name|Concrete",
+            "table|IFC4:IfcWall|Wall", "column|IFC4:IfcWall|IFC:J:IfcObjectDefinition.HasAssociations|Associations|references",
+            "row|IFC4:IfcWall|W1", "cell|W1|IFC:J:IfcObjectDefinition.HasAssociations|M1"}.Select(Function(line) line.Replace("|", vbTab)))
+
+        Dim output = Host.Run(Host.NewFolder(), model, "dump")
+
+        Assert.Contains("Material table: 1 rows", output)
+        Assert.Contains("#1: Used By=W1 | Material Name=Concrete | Class=WALL", output)
+    End Sub
+
 End Class

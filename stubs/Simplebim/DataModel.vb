@@ -162,6 +162,10 @@ Namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel
                 Dim fields = ModelFile.Split(line)
                 If fields.Length > 0 AndAlso Not reader.Read(fields) Then Throw New FormatException($"Unknown line: {line}")
             Next
+            ' The host's IFC data model holds these tables, empty when the file has none of their objects.
+            For Each key In {"IFC4:IfcBeam", "IFC4:IfcColumn", "IFC4:IfcMember", "IFC4:IfcBuildingElementPart"}
+                If Not model.Tables.Contains(key) Then reader.Read({"table", key, key.Substring(5)})
+            Next
             Return model
         End Function
     End Class
