@@ -567,7 +567,7 @@ Public Class MaterialPickSolver
 
         If pickedRows Is Nothing OrElse pickedRows.Count = 0 Then
 
-            result = New PickData(String.Format("{0}: {1}", tableName, sampleRow.Table.Name))
+            result = New PickData(String.Format("{0}: {1}", tableName, sampleRow.Name))
         ElseIf pickedRows.Count > 1 Then
 
             Select Case style

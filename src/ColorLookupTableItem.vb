@@ -109,9 +109,9 @@ Public Class ColorLookUpTableItem
                 newColor = _endColor
                 Exit For
             ElseIf iItem * _factor <= number And (iItem + 1) * _factor > number Then
-                Dim red As Int32 = GetValidColor(_startColor.R - (iItem * _factor * _RRange))
-                Dim green As Int32 = GetValidColor(_startColor.G - (iItem * _factor * _GRange))
-                Dim blue As Int32 = GetValidColor(_startColor.B - (iItem * _factor * _BRange))
+                Dim red As Int32 = GetValidColor(_startColor.R + (iItem * _factor * _RRange))
+                Dim green As Int32 = GetValidColor(_startColor.G + (iItem * _factor * _GRange))
+                Dim blue As Int32 = GetValidColor(_startColor.B + (iItem * _factor * _BRange))
                 newColor = Color.FromArgb(red, green, blue)
                 Exit For
             End If

@@ -102,7 +102,7 @@ Public Class FormMaterialBrowser
                         ' encoding.
                         url = String.Format("{0}={1}&bearerToken={2}", _baseUrl, uri, _token)
                         Me.Url = $"{url}"
-                        Me.Text = firstMat.IfcMaterial
+                        Me.Text = firstMat?.IfcMaterial
                         Exit For
                     End If
                 Next
@@ -120,7 +120,9 @@ Public Class FormMaterialBrowser
         Dim modl As Model = _modelPlayer.ActiveModel
 
         ' Materials match when class, material name and full name are equal, and their thicknesses
-        ' are equal after rounding to the model's length unit. The EPD number is not compared.
+        ' are equal after rounding to the model's length unit. The EPD number is not compared. A row
+        ' without a class or material name matches no other row.
+        If firstMat Is Nothing OrElse secondMat Is Nothing Then Return False
         If (firstMat.Class = secondMat.Class AndAlso
                 firstMat.IfcMaterial = secondMat.IfcMaterial) AndAlso
                 firstMat.FullName = secondMat.FullName Then

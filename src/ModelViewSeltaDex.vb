@@ -942,9 +942,8 @@ Public Class ModelViewSeltaDex
         lowerLimits(2) = maxValue
         lowerLimits(3) = maxValue
 
-        ' Throws InvalidOperationException when no results group carries propertyIdentity,
-        ' because listValues is then empty.
-        Dim valueBeforeTheLoop = listValues.First
+        ' 0 when no results group carries propertyIdentity and listValues is empty.
+        Dim valueBeforeTheLoop = listValues.FirstOrDefault
 
         If usePercentages = False Then
 
@@ -981,7 +980,7 @@ Public Class ModelViewSeltaDex
             Dim cumulativeValue2 = 0.0
             listCount = 0
 
-            valueBeforeTheLoop = listValues.First
+            valueBeforeTheLoop = listValues.FirstOrDefault
 
             firstValue = True
             For Each value In listValues
@@ -1313,7 +1312,7 @@ Public Class ModelViewSeltaDex
         lowerLimits(2) = maxValue
         lowerLimits(3) = maxValue
 
-        Dim valueBeforeTheLoop = listValues.First
+        Dim valueBeforeTheLoop = listValues.FirstOrDefault
 
         If usePercentages = False Then
 
@@ -1342,7 +1341,7 @@ Public Class ModelViewSeltaDex
 
             listCount = 0
 
-            valueBeforeTheLoop = listValues.First
+            valueBeforeTheLoop = listValues.FirstOrDefault
 
             firstValue = True
             For Each value In listValues
@@ -2898,7 +2897,7 @@ Public Class ModelViewSeltaDex
         group.Tools.Add(button)
 
         _ghostToggleButtonCalculation = New RibbonToggleButton("GHOSTOBJECTS1", "Opaque All", "Ghost All", RibbonButtonSize.Large, My.Resources.ghost_with_eyes_32x32, My.Resources.ghost_with_eyes_32x32, False)
-        button.BeginGroup = True
+        _ghostToggleButtonCalculation.BeginGroup = True
         _ghostToggleButtonCalculation.ToolTipText = "\Ghost\Ghost or make opaque all objects."
         group.Tools.Add(_ghostToggleButtonCalculation)
 

@@ -182,6 +182,8 @@ Class OptimiWebServiceAPI
                         Dim httpResponse As HttpWebResponse = Nothing
                         httpResponse = DirectCast(webEx.Response, HttpWebResponse)
                         Dim statusCode As Integer = CInt(DirectCast(httpResponse, HttpWebResponse).StatusCode)
+                        ' GetResponse throws for a 403, so its link is chosen here.
+                        If statusCode = 403 Then loginAndPurchaseLicenseUrl = settings.failedLoginUrl
 
                         Dim responseStream As Stream = DirectCast(httpResponse, HttpWebResponse).GetResponseStream()
                         Dim sr As New StreamReader(responseStream)
@@ -477,8 +479,7 @@ Class OptimiWebServiceAPI
                 If (response IsNot Nothing) Then
 
                     If response.StatusCode = HttpStatusCode.OK Then
-                        DownloadFile(response, filepath)
-                        success = True
+                        success = DownloadFile(response, filepath)
                         Exit Do
 
                     Else

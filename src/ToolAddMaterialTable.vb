@@ -49,8 +49,9 @@ Public Class ToolAddMaterialTable
     End Property
 
     Public Sub Apply(modelView As ModelView) Implements ITemplateModule2.Apply
-        ' If the table already exists, nothing is changed, _added stays False, and the model
+        ' If the table already exists, nothing is changed, _added is False, and the model
         ' is reported as unchanged.
+        _added = False
         If Not modelView.Model.Tables.Contains("SELTATOR:MAT") Then
             Dim t As Table = modelView.Model.Tables.Add("SELTATOR:MAT")
 
@@ -61,7 +62,6 @@ Public Class ToolAddMaterialTable
             modelView.TableClassifications.Add(
              Datacubist.simplebim.Developer.Core.Libraries.DC.Classifications.GetClassification("DC:RESOURCE", modelView.Cube), tv)
 
-            ' Once set, _added is never reset for the life of this instance.
             _added = True
         End If
 

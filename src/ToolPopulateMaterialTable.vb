@@ -513,11 +513,12 @@ Public Class ToolPopulateMaterialTable
         thicknessIssue = False
         differentThicknessAsPercentageOfGeometricThickness = 0
 
-        ' Components take class, type, role, profile and load-bearing values from their container.
-        ' Quantities and extra columns still come from the component itself.
+        ' Components take class, type, role, profile and load-bearing values from their container,
+        ' or from themselves when they have none. Quantities and extra columns still come from the
+        ' component itself.
         If instanceRow.Table.Classifications.Contains(_buildingElementComponentClassificationKey) Then
             ' instanceRow = IfcElement
-            materialRow = GetContainerRow(instanceRow)
+            materialRow = If(GetContainerRow(instanceRow), instanceRow)
         Else
             materialRow = instanceRow
         End If

@@ -17,10 +17,11 @@ Public Class frmFail
         End If
         _url = url
         Me.llblUrl.Text = message
-        ' Only messages of 45 or more characters get a link, which starts at the word "access".
+        ' Only messages of 45 or more characters that hold the word "access" get a link, which runs
+        ' from that word to the end.
         If llblUrl.Text.Length >= 45 Then
             Dim index As Integer = message.IndexOf("access", StringComparison.OrdinalIgnoreCase)
-            Me.llblUrl.Links.Add(index, message.Length - 1)
+            If index >= 0 Then Me.llblUrl.Links.Add(index, message.Length - index)
         End If
     End Sub
 

@@ -133,7 +133,7 @@ Public Class PopulateTests
             "row|IFC4:IfcSlab|SN", $"cell|SN|{HA}|M_CONC",
             "table|IFC4:IfcReinforcingBar|Bar|IFC4:IfcBuildingElementComponent", $"column|IFC4:IfcReinforcingBar|{HA}|Associations|references",
             "column|IFC4:IfcReinforcingBar|DC:CONTAINEDBY|Contained By|reference", "row|IFC4:IfcReinforcingBar|R", $"cell|R|{HA}|M_CONC", "cell|R|DC:CONTAINEDBY|SR",
-            "cell|SR|DC:CONTAINS|R",
+            "cell|SR|DC:CONTAINS|R", "row|IFC4:IfcReinforcingBar|RL", $"cell|RL|{HA}|M_CONC",
             $"column|IFC4:IfcBeam|{HA}|Associations|references", "column|IFC4:IfcBeam|IFC4:IfcBeam.PredefinedType|PredefinedType|string",
             "row|IFC4:IfcBeam|BL", $"cell|BL|{HA}|M_CONC", "cell|BL|IFC4:IfcBeam.PredefinedType|LINTEL", "row|IFC4:IfcBeam|BN", $"cell|BN|{HA}|M_CONC"}).ToArray())
 
@@ -147,6 +147,7 @@ Public Class PopulateTests
         Assert.Equal("WALL COVERING", Describe(view, "CW", "BELONGS_TO_CLASS"))
         Assert.Equal("Slab,,,False", Describe(view, "SN", keys))
         Assert.Equal("ROOF,ROOF,,True", Describe(view, "R", keys))
+        Assert.Equal("Bar,,,False", Describe(view, "RL", keys))
         Assert.Equal("LINTEL", Describe(view, "BL", "BELONGS_TO_CLASS"))
         Assert.Equal("Beam", Describe(view, "BN", "BELONGS_TO_CLASS"))
         Assert.Empty(MaterialRows(view, "ST"))

@@ -120,13 +120,19 @@ Public Class ResultsTests
     End Sub
 
     <Fact>
-    Public Sub VisualizingColoursTheObjectsByBandAndGreysThoseWithoutValue()
+    Public Sub VisualizingColoursTheObjectsByBandGreysThoseWithoutValueAndColoursNothingWithoutResults()
         Click("VISUALIZE_ABSOLUTE")
         Assert.Equal("W1:255,93,0 W2:254,176,5 W3:223,254,0 W4:118,205,2 W5:118,205,2 W6:118,205,2", Colours())
         Click("VISUALIZE_INTENSITY")
         Assert.Equal("W1:118,205,2 W2:118,205,2 W3:118,205,2 W4:118,205,2 W5:125,125,125/50 W6:125,125,125/50", Colours())
         Click("VISUALIZE_STATUS")
         Assert.Equal("W1:0,255,0 W2:0,255,0 W3:0,255,0 W4:0,255,0 W5:0,255,0/50 W6:125,125,125/50", Colours())
+
+        ' Before any results are loaded no results group holds a value, and nothing is coloured.
+        Dim unloaded = Populate("table|IFC4:IfcWall|Wall", "row|IFC4:IfcWall|W1")
+        unloaded.SetPlayer(New SingleModelPlayer({New WorkspaceSeltaDex}) With {.ActiveModel = unloaded.Model, .ActiveModelView = unloaded})
+        unloaded.RibbonToolClick("SELTADEX_RESULTS", "VISUALIZE_INTENSITY")
+        Assert.Empty(unloaded.RowAppearances)
     End Sub
 
     <Fact>
@@ -177,6 +183,12 @@ Public Class ResultsTests
         Try
             Dim rows = _view.InScopeTables("SELTATOR:MAT").InScopeRows
             _player.SetSelection(New RowViewCollection(rows(1)))
+            Assert.Equal("Concrete at http://127.0.0.1:8471/material?id=ID-CONCRETE&bearerToken=", $"{browser.Text} at {browser.Url}")
+            ' A row the user adds without a class is no material of its own and matches no other row.
+            _view.Model.Tables("SELTATOR:MAT").Rows.Add().Cells.Add("SELTATOR:MAT:MATERIAL_NAME", "Concrete")
+            Dim handMade = _view.InScopeTables("SELTATOR:MAT").InScopeRows.Last()
+            _player.SetSelection(New RowViewCollection({rows(1), handMade}))
+            _player.SetSelection(New RowViewCollection({handMade, rows(1)}))
             Assert.Equal("Concrete at http://127.0.0.1:8471/material?id=ID-CONCRETE&bearerToken=", $"{browser.Text} at {browser.Url}")
             _player.SetSelection(New RowViewCollection(rows(4)))
             Assert.Equal("No material details were found. at about:blank", $"{browser.Text} at {browser.Url}")

@@ -58,11 +58,13 @@ Public Class DialogCloser
     Implements IDisposable
     Private ReadOnly _timer As New Timer With {.Interval = 100}
     Public ReadOnly Property Titles As New List(Of String)
+    Public ReadOnly Property Links As New List(Of String)
 
     Public Sub New()
         AddHandler _timer.Tick, Sub()
                                     For Each dialog In Application.OpenForms.OfType(Of frmFail).ToList()
                                         Titles.Add(dialog.Text)
+                                        Links.Add(CStr(GetType(frmFail).GetField("_url", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(dialog)))
                                         dialog.Close()
                                     Next
                                 End Sub

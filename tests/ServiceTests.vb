@@ -91,7 +91,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub AWrongPasswordShowsTheServiceAnswerAndKeepsTheResultButtonsDisabled()
+    Public Sub AWrongPasswordShowsTheServiceAnswerAndTheFailedLoginLinkAndKeepsTheResultButtonsDisabled()
         Dim view As New ModelViewSeltaDex
         Dim tools = view.GetRibbonTabs().SelectMany(Function(tab) tab.Groups).SelectMany(Function(group) group.Tools).ToList()
         tools.OfType(Of RibbonTextBox).Single(Function(box) box.Key = "Login_User").Text = "alice"
@@ -100,6 +100,7 @@ Public Class ServiceTests
         Using closer As New DialogCloser
             view.RibbonToolClick("SELTADEX_RESULTS", "LOGIN")
             Assert.Equal({"(403): Invalid user name or password"}, closer.Titles)
+            Assert.Equal({"http://127.0.0.1:8471/login?failed=true"}, closer.Links)
         End Using
         Assert.False(tools.Single(Function(tool) tool.Key = "VISUALIZE").Enabled)
         Assert.False(tools.Single(Function(tool) tool.Key = "PUBLISH_360OPTIMI_RESULTS").Enabled)
@@ -120,7 +121,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub PollingWaitsWhileTheResultsAreNotReadyAndStopsAtAnUnknownToken()
+    Public Sub PollingWaitsWhileTheResultsAreNotReadyAndFailsAtAnUnknownTokenOrAFileItCannotWrite()
         Dim login As OptimiWebServiceAPI.LoginResult = Nothing
         Assert.True(OptimiWebServiceAPI.TryLogin(login, "alice", "secret", Settings()))
         Dim stored As String = Nothing
@@ -136,7 +137,9 @@ Public Class ServiceTests
         Using closer As New DialogCloser
             Assert.False(OptimiWebServiceAPI.TryGetResults(Settings(), "T-UNKNOWN", "<SECURITY_TOKEN>", results, login, False, code))
             Assert.Equal(410, code)
-            Assert.Equal({"Automated data sending failed ((410): No file with this token)"}, closer.Titles)
+            Dim unwritable = Path.Combine(Path.GetDirectoryName(results), "missing", "results.xls")
+            Assert.False(OptimiWebServiceAPI.TryGetResults(Settings(), "T-POLL", "<SECURITY_TOKEN>", unwritable, login, False, code))
+            Assert.Equal({"Automated data sending failed ((410): No file with this token)", "Automated data sending failed"}, closer.Titles)
         End Using
     End Sub
 
