@@ -29,7 +29,7 @@ Class MaterialSeltaDex
     Private _additionalData As Dictionary(Of String, String)
     Private _additionalDataResolved As Dictionary(Of String, List(Of String))
 
-    Private _EDPNumber As String
+    Private _EPDNumber As String
 
     Private _solidity As Double
 
@@ -110,9 +110,9 @@ Class MaterialSeltaDex
 
         column = tv.InScopeColumns("SELTATOR:MAT:EPDNUMBER")
         If (matRowView.ModelRow.Helper.TryGetString(column.ModelColumn, helper)) Then
-            _EDPNumber = helper
+            _EPDNumber = helper
         Else
-            _EDPNumber = String.Empty
+            _EPDNumber = String.Empty
         End If
 
         column = tv.InScopeColumns("SELTATOR:MAT:SOLIDITYUSER")
@@ -315,9 +315,9 @@ Class MaterialSeltaDex
         End Get
     End Property
 
-    Friend ReadOnly Property EDPNumber As String
+    Friend ReadOnly Property EPDNumber As String
         Get
-            Return _EDPNumber
+            Return _EPDNumber
         End Get
     End Property
 
@@ -417,7 +417,7 @@ Class MaterialSeltaDex
             Return False
         End If
 
-        If Me.EDPNumber <> other.EDPNumber Then
+        If Me.EPDNumber <> other.EPDNumber Then
             Return False
         End If
 

@@ -1039,7 +1039,7 @@ Public Class ModelViewSeltaDex
 
                 If group.HasFilteredInRows Then
 
-                    Dim acValue2 = New RowViewCollection(group.FilteredInRows)
+                    Dim groupRows = New RowViewCollection(group.FilteredInRows)
 
 
                     ' Loop through lookuptable to find the set value for the group
@@ -1060,8 +1060,8 @@ Public Class ModelViewSeltaDex
                             ' name.
                             If limitList(counter).TryGetColorForValue(dv.Value, firstCluster, lastCluster, Nothing) Then
                                 ' If value found, then do command based on cmd parameters that were passed in
-                                Dim csh As New SetRowGroupPropertyValue(group.ModelGroup, setIdentity, New StringValue(GetClusterNameFromID(counter, usePercentages)))
-                                CommandEngine.Create.DoModelCommandWithUndo(modelview.Model, csh)
+                                Dim command As New SetRowGroupPropertyValue(group.ModelGroup, setIdentity, New StringValue(GetClusterNameFromID(counter, usePercentages)))
+                                CommandEngine.Create.DoModelCommandWithUndo(modelview.Model, command)
                                 Exit While
                             End If
 
@@ -1074,8 +1074,8 @@ Public Class ModelViewSeltaDex
                         ' Groups with no value, or with the Double.MinValue placeholder, get
                         ' the literal "No Value", which matches none of the intensity menu
                         ' entries.
-                        Dim csh As New SetRowGroupPropertyValue(group.ModelGroup, setIdentity, New StringValue("No Value"))
-                        CommandEngine.Create.DoModelCommandWithUndo(modelview.Model, csh)
+                        Dim command As New SetRowGroupPropertyValue(group.ModelGroup, setIdentity, New StringValue("No Value"))
+                        CommandEngine.Create.DoModelCommandWithUndo(modelview.Model, command)
                     End If
 
                 End If
@@ -1145,7 +1145,7 @@ Public Class ModelViewSeltaDex
 
                 If group.HasFilteredInRows Then
 
-                    Dim acValue2 = New RowViewCollection(group.FilteredInRows)
+                    Dim groupRows = New RowViewCollection(group.FilteredInRows)
 
 
                     If resolvedValue IsNot Nothing AndAlso dv.Value <> Double.MinValue Then
@@ -1395,7 +1395,7 @@ Public Class ModelViewSeltaDex
 
                 If group.HasFilteredInRows Then
 
-                    Dim acValue2 = New RowViewCollection(group.FilteredInRows)
+                    Dim groupRows = New RowViewCollection(group.FilteredInRows)
 
                     ' Loop through lookuptable to find the set value for the group
 
@@ -1415,10 +1415,10 @@ Public Class ModelViewSeltaDex
                             If limitList(counter).TryGetColorForValue(dv.Value, firstCluster, lastCluster, coloredValue) Then
                                 ' If value found, then add  into dictionary that was created above
                                 If appearanceDictionary.ContainsKey(coloredValue) Then
-                                    appearanceDictionary(coloredValue).Merge(acValue2)
+                                    appearanceDictionary(coloredValue).Merge(groupRows)
                                 Else
                                     Dim acTemp = New RowViewCollection
-                                    acTemp.Merge(acValue2)
+                                    acTemp.Merge(groupRows)
                                     appearanceDictionary.Add(coloredValue, acTemp)
                                 End If
                                 Exit While
@@ -1432,10 +1432,10 @@ Public Class ModelViewSeltaDex
 
                     Else
                         If appearanceDictionary.ContainsKey(colorBlank) Then
-                            appearanceDictionary(colorBlank).Merge(acValue2)
+                            appearanceDictionary(colorBlank).Merge(groupRows)
                         Else
                             Dim acTemp = New RowViewCollection
-                            acTemp.Merge(acValue2)
+                            acTemp.Merge(groupRows)
                             appearanceDictionary.Add(colorBlank, acTemp)
                         End If
                     End If
@@ -1806,7 +1806,7 @@ Public Class ModelViewSeltaDex
 
 
                     worksheet.Rows(rowIndex).Cells(11).Value = m.FullName
-                    worksheet.Rows(rowIndex).Cells(12).Value = m.EDPNumber
+                    worksheet.Rows(rowIndex).Cells(12).Value = m.EPDNumber
 
                     If m.QtyType = "M3" AndAlso m.Quantity > 0 Then
 
@@ -1928,9 +1928,9 @@ Public Class ModelViewSeltaDex
 
         Dim theList As New List(Of MaterialSeltaDex)
 
-        For Each izh As KeyValuePair(Of MaterialSeltaDex, MaterialSeltaDex) In dicFlattenMaterials
+        For Each pair As KeyValuePair(Of MaterialSeltaDex, MaterialSeltaDex) In dicFlattenMaterials
 
-            theList.Add(izh.Value)
+            theList.Add(pair.Value)
 
         Next
 
@@ -2697,12 +2697,12 @@ Public Class ModelViewSeltaDex
         ' Groups are copied to a list first, so the removal loop does not change the
         ' collection it enumerates.
         Dim groupsList As List(Of RowGroupBase) = New List(Of RowGroupBase)
-        For Each azh As RowGroupBase In resultClassificationGroups
-            groupsList.Add(azh)
+        For Each group As RowGroupBase In resultClassificationGroups
+            groupsList.Add(group)
         Next
 
-        For Each azh As RowGroupBase In groupsList
-            MyBase._model.Groups.Remove(azh.Key)
+        For Each group As RowGroupBase In groupsList
+            MyBase._model.Groups.Remove(group.Key)
 
         Next
         groupsList.Clear()
@@ -2717,63 +2717,63 @@ Public Class ModelViewSeltaDex
         _matIdDic = New Dictionary(Of Row, String)()
         Dim getPackages As Boolean = False
 
-        For Each azh As MaterialResult In resultCollection
+        For Each materialResult As MaterialResult In resultCollection
             ' If any result has an EPD number or a full name, every result's row lookup is
             ' told so.
-            If Not String.IsNullOrEmpty(azh.EPDNumber) OrElse Not String.IsNullOrEmpty(azh.FullName) Then
+            If Not String.IsNullOrEmpty(materialResult.EPDNumber) OrElse Not String.IsNullOrEmpty(materialResult.FullName) Then
                 getPackages = True
                 Exit For
             End If
         Next
 
 
-        For Each azh As MaterialResult In resultCollection
+        For Each materialResult As MaterialResult In resultCollection
 
             ' The quantity option is passed again here. Rows are therefore matched the same
             ' way as at export only if the option was not changed in between.
-            Dim rowCollection As RowCollection = azh.GetRows(_model, _publishIfcQuantities, getPackages)
+            Dim rowCollection As RowCollection = materialResult.GetRows(_model, _publishIfcQuantities, getPackages)
 
             rowCollectionImported.Merge(rowCollection)
 
-            Dim muurikategoria2 As RowGroupBase = _model.Groups.Add(azh.Name(_model.Units.LengthUnit), RowGroupType.Manual, resultClassification)
+            Dim resultGroup As RowGroupBase = _model.Groups.Add(materialResult.Name(_model.Units.LengthUnit), RowGroupType.Manual, resultClassification)
 
-            DirectCast(muurikategoria2, ManualRowGroup).SetRows(rowCollection)
+            DirectCast(resultGroup, ManualRowGroup).SetRows(rowCollection)
 
-            muurikategoria2.GroupProperties.TrySetValue(identityBelongsTo, New StringValue(azh.Class))
-            muurikategoria2.GroupProperties.TrySetValue(identityMaterialName, New StringValue(azh.IfcMaterial))
+            resultGroup.GroupProperties.TrySetValue(identityBelongsTo, New StringValue(materialResult.Class))
+            resultGroup.GroupProperties.TrySetValue(identityMaterialName, New StringValue(materialResult.IfcMaterial))
 
-            If azh.HasThickness Then
+            If materialResult.HasThickness Then
 
             End If
 
             ' Absolute and intensity values are set only when present. A group without them
             ' counts as blank in the banding and later gets "No Value" or 0.
-            If azh.HasAbsolute Then
-                muurikategoria2.GroupProperties.TrySetValue(identityAbsolute, New DoubleValue(azh.Absolute))
+            If materialResult.HasAbsolute Then
+                resultGroup.GroupProperties.TrySetValue(identityAbsolute, New DoubleValue(materialResult.Absolute))
             End If
 
-            If azh.HasByVolume Then
-                muurikategoria2.GroupProperties.TrySetValue(identityIntensity, New DoubleValue(azh.ByVolume))
+            If materialResult.HasByVolume Then
+                resultGroup.GroupProperties.TrySetValue(identityIntensity, New DoubleValue(materialResult.ByVolume))
             End If
 
-            muurikategoria2.GroupProperties.TrySetValue(identityFullName, New StringValue(azh.FullName))
-            muurikategoria2.GroupProperties.TrySetValue(identityEPDNumber, New StringValue(azh.EPDNumber))
+            resultGroup.GroupProperties.TrySetValue(identityFullName, New StringValue(materialResult.FullName))
+            resultGroup.GroupProperties.TrySetValue(identityEPDNumber, New StringValue(materialResult.EPDNumber))
 
             ' Save the DETAILS IDs of the rows
-            If Not String.IsNullOrWhiteSpace(azh.Details) Then
+            If Not String.IsNullOrWhiteSpace(materialResult.Details) Then
                 For Each r As Row In rowCollection
                     ' A row matched by several results keeps the DETAILS id of the first one.
                     If Not _matIdDic.ContainsKey(r) Then
-                        _matIdDic.Add(r, azh.Details)
+                        _matIdDic.Add(r, materialResult.Details)
                     End If
                 Next
             End If
 
             ' Let's add this group under the identified class(here people are categorizing their own categories)
-            Dim muuriryhma2 As RowGroupView = Me.InScopeGroups.Add(muurikategoria2)
+            Dim resultGroupView As RowGroupView = Me.InScopeGroups.Add(resultGroup)
             ' Added to the view's filtered-in groups at once, because the percentage and
             ' cluster steps below, and every selection, read FilteredInGroups.
-            Me.FilteredInGroups.Add(muuriryhma2)
+            Me.FilteredInGroups.Add(resultGroupView)
 
         Next
 
@@ -2783,9 +2783,9 @@ Public Class ModelViewSeltaDex
 
         'IF CAN BE FOUND FROM THE TABLEVIEW THEN SET FILTERED IN
         If mtv IsNot Nothing Then
-            For Each azh As RowView In mtv.InScopeRows
-                If Not rowCollectionImported.Contains(azh.ModelRow) Then
-                    rowCollectionIgnore.Add(azh.ModelRow)
+            For Each rowView As RowView In mtv.InScopeRows
+                If Not rowCollectionImported.Contains(rowView.ModelRow) Then
+                    rowCollectionIgnore.Add(rowView.ModelRow)
                 End If
             Next
         End If
@@ -2794,16 +2794,16 @@ Public Class ModelViewSeltaDex
         If rowCollectionIgnore.Count > 0 Then
 
             ' The name "Ignored" is matched literally by the status selection and colouring.
-            Dim muurikategoria3 As RowGroupBase = _model.Groups.Add("Ignored", RowGroupType.Manual, resultClassification)
+            Dim ignoredGroup As RowGroupBase = _model.Groups.Add("Ignored", RowGroupType.Manual, resultClassification)
 
-            DirectCast(muurikategoria3, ManualRowGroup).SetRows(rowCollectionIgnore)
+            DirectCast(ignoredGroup, ManualRowGroup).SetRows(rowCollectionIgnore)
 
-            muurikategoria3.GroupProperties.TrySetValue(identityBelongsTo, New StringValue("No Value"))
-            muurikategoria3.GroupProperties.TrySetValue(identityMaterialName, New StringValue("No Value"))
+            ignoredGroup.GroupProperties.TrySetValue(identityBelongsTo, New StringValue("No Value"))
+            ignoredGroup.GroupProperties.TrySetValue(identityMaterialName, New StringValue("No Value"))
 
             ' Let's add this group under the identified class(here people are categorizing their own categories)
-            Dim muuriryhma3 As RowGroupView = Me.InScopeGroups.Add(muurikategoria3)
-            Me.FilteredInGroups.Add(muuriryhma3)
+            Dim ignoredGroupView As RowGroupView = Me.InScopeGroups.Add(ignoredGroup)
+            Me.FilteredInGroups.Add(ignoredGroupView)
 
         End If
 

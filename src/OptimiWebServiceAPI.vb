@@ -310,13 +310,13 @@ Class OptimiWebServiceAPI
         ' Open file stream from Request.Files collection and write its contents to our output stream.
         Dim inputStream As New FileStream(filepath, FileMode.Open, FileAccess.Read)
         ' An upper bound of 4095 gives a 4096-byte buffer.
-        Dim shaderBytes(4095) As Byte
+        Dim buffer(4095) As Byte
         Dim bytesRead As Integer = 0
 
         ' Read returns 0 at end of file, which ends the loop. Only bytesRead bytes are written,
         ' because the last chunk can be partial.
-        Do While InlineAssignHelper(bytesRead, inputStream.Read(shaderBytes, 0, shaderBytes.Length)) <> 0
-            requestStream.Write(shaderBytes, 0, bytesRead)
+        Do While InlineAssignHelper(bytesRead, inputStream.Read(buffer, 0, buffer.Length)) <> 0
+            requestStream.Write(buffer, 0, bytesRead)
         Loop
 
         inputStream.Close()
@@ -584,9 +584,9 @@ Class OptimiWebServiceAPI
 
             End If
         Else
-            Dim frmFail2 As New frmFail(responseCodeString, AddBearerToErrorURL(settings.errorUrl, loginResult.access_token), settings.errorMessage, False)
-            frmFail2.ShowDialog(Broker.Frame)
-            frmFail2 = Nothing
+            Dim frm As New frmFail(responseCodeString, AddBearerToErrorURL(settings.errorUrl, loginResult.access_token), settings.errorMessage, False)
+            frm.ShowDialog(Broker.Frame)
+            frm = Nothing
         End If
         Return success
     End Function

@@ -159,11 +159,11 @@ Public Class ToolPopulateMaterialTable
         Dim tableView As TableView
         Dim cell As Cell
         Dim relationToTypeColumn As ColumnBase = Nothing
-        Dim d As ReferenceValue
-        Dim materialList As ReferenceValueList
+        Dim definedByReference As ReferenceValue
+        Dim definedByReferences As ReferenceValueList
         Dim isHandled As Boolean
         Dim modelTable As Table
-        Dim buildingElementComponentClassification As ClassificationBase
+        Dim readOnlyColumnClassification As ClassificationBase
         Dim elementTypeRow As Row = Nothing
         Dim suspendedEvents As Boolean
 
@@ -272,9 +272,9 @@ Public Class ToolPopulateMaterialTable
                     If modelTable.TryGetColumn("IFC:J:IfcObject.IsDefinedBy", relationToTypeColumn) Then
                         cell = instanceRow.Cells(relationToTypeColumn.Key)
                         If cell.HasNonEmptyValue Then
-                            materialList = CType(cell.Value, ReferenceValueList)
-                            For Each d In materialList
-                                If _modelView.Model.Helper.TryGetTableRow(d, elementTypeRow) Then
+                            definedByReferences = CType(cell.Value, ReferenceValueList)
+                            For Each definedByReference In definedByReferences
+                                If _modelView.Model.Helper.TryGetTableRow(definedByReference, elementTypeRow) Then
                                     ' 2.3.1 Handle IfcTypeObject case
                                     If elementTypeRow.Table.Classifications.Contains(Libraries.IFC4.Classifications.GetInheritanceHierarchyKey("IfcTypeObject")) Then
                                         Exit For
@@ -328,8 +328,7 @@ Public Class ToolPopulateMaterialTable
             IncludeExcludeEngine.IncludeColumnView(columnView)
         Next
 
-        ' The variable holds the read-only column classification.
-        buildingElementComponentClassification = Libraries.DC.Classifications.GetClassificationIdentity("DC:COLREADONLY", _modelView.Model)
+        readOnlyColumnClassification = Libraries.DC.Classifications.GetClassificationIdentity("DC:COLREADONLY", _modelView.Model)
 
         'UPDATE 25.1.2018 - Add extra columns read only in order to brush them black when exporting
         For Each columnView As ColumnView In _matTableView.InScopeColumns
@@ -343,7 +342,7 @@ Public Class ToolPopulateMaterialTable
                Not columnView.Identities.Contains("SELTATOR:MAT:SOLIDITYUSER") AndAlso
                Not columnView.Identities.Contains("SELTATOR:MAT:MATERIAL_DESCRIPTION") Then
 
-                columnView.ModelColumn.Classifications.Add(buildingElementComponentClassification)
+                columnView.ModelColumn.Classifications.Add(readOnlyColumnClassification)
             End If
         Next
 
