@@ -496,7 +496,6 @@ Public Class MaterialPickSolver
     ''' </summary>
     Private Function GetReferencedByMaterialRows(candidate As Developer.Core.DataCube.DataModelView.RowView) As Developer.Core.DataCube.DataModelView.RowViewCollection
         Dim valueRow As Developer.Core.DataCube.DataModelView.RowView = Nothing
-        Dim temp As String = String.Empty
 
         Dim materialTable As Developer.Core.DataCube.DataModelView.TableView = candidate.Table.ModelView.InScopeTables("SELTATOR:MAT")
         Dim elementReferenceValueList As DataModel.CellValues.ReferenceValueList = candidate.ModelRow.ReferencedBy

@@ -4,9 +4,9 @@
 ''' </summary>
 Public Class ColorLookUpTableItem
 
-    Private _min As [Double]
-    Private _max As [Double]
-    Private _factor As [Double]
+    Private _min As Double
+    Private _max As Double
+    Private _factor As Double
     Private _numberOfItems As Int32
     Private _startColor As Color
     Private _endColor As Color
@@ -14,7 +14,7 @@ Public Class ColorLookUpTableItem
     Private _GRange As Int32
     Private _BRange As Int32
 
-    Public Sub New(min As [Double], max As [Double], numberOfItems As Int32, startColor As Color, endColor As Color)
+    Public Sub New(min As Double, max As Double, numberOfItems As Int32, startColor As Color, endColor As Color)
         _min = min
         _max = max
         _numberOfItems = numberOfItems
@@ -44,7 +44,7 @@ Public Class ColorLookUpTableItem
         ElseIf value < _min OrElse value > _max Then
             Return False
         Else
-            Dim number As [Double]
+            Dim number As Double
             If value = _min Then
                 number = 0
             Else
@@ -123,7 +123,7 @@ Public Class ColorLookUpTableItem
         End If
     End Function
 
-    Private Function GetValidColor(value As [Double]) As Int32
+    Private Function GetValidColor(value As Double) As Int32
         ' CInt rounds to the nearest integer, and the clamp keeps Color.FromArgb inside the 0..255
         ' range it accepts.
         Dim result As Integer = CInt(value)

@@ -72,8 +72,6 @@ Friend Class MaterialResult
         Dim table = model.Tables("SELTATOR:MAT")
         Dim rowsMatched = New RowCollection()
 
-        Dim matchUpperValue As MeasureValue = Nothing
-
         For Each row In table.Rows
             '** Get values from row
             'Class

@@ -555,8 +555,6 @@ Public Class ModelViewSeltaDex
         ' behaviour.
         Dim value As ReferenceValue = Nothing
         Dim rowView As RowView = Nothing
-        Dim rows As ReferenceValueList = Nothing
-        Dim noFiltering As Boolean = False
 
         If item.Table.Identities.Contains("SELTATOR:MAT") Then
 
@@ -719,7 +717,6 @@ Public Class ModelViewSeltaDex
         Dim minValue As Double
         Dim firstValue As Boolean = True
         Dim blank As Double = Double.MinValue
-        Dim colorBlank = Color.FromArgb(0, 255, 255)
 
         Dim totalValue As Double = 0.0
 
@@ -847,9 +844,7 @@ Public Class ModelViewSeltaDex
         Dim maxValue As Double
         Dim minValue As Double
         Dim blank As Double = Double.MinValue
-        Dim colorBlank = Color.FromArgb(0, 255, 255)
         Dim listValues As New List(Of Double)
-        Dim cumulativeValue As Double = 0.0
         Dim totalValue As Double = 0.0
         Dim range As Integer
         Dim count As Integer
@@ -928,8 +923,6 @@ Public Class ModelViewSeltaDex
         ReDim upperLimits(3)
         ReDim lowerLimits(3)
 
-        cumulativeValue = 0
-
         ' Defaults for when the loop below records fewer than three boundaries: unset upper
         ' limits stay at minValue and unset lower limits stay at maxValue.
         upperLimits(0) = minValue
@@ -977,7 +970,7 @@ Public Class ModelViewSeltaDex
             ' gives 66, 100, 160 and 200.
             Dim percentages As Double() = {totalValue * 0.33, totalValue * 0.5, totalValue * 0.8, totalValue * 1.0}
 
-            Dim cumulativeValue2 = 0.0
+            Dim cumulativeValue = 0.0
             listCount = 0
 
             valueBeforeTheLoop = listValues.FirstOrDefault
@@ -992,8 +985,8 @@ Public Class ModelViewSeltaDex
                 If firstValue = True Then
                     firstValue = False
                 Else
-                    cumulativeValue2 += value
-                    If cumulativeValue2 > percentages(listCount) Then
+                    cumulativeValue += value
+                    If cumulativeValue > percentages(listCount) Then
                         upperLimits(listCount) = value
                         lowerLimits(listCount) = valueBeforeTheLoop
                         listCount += 1
@@ -1038,9 +1031,6 @@ Public Class ModelViewSeltaDex
 
 
                 If group.HasFilteredInRows Then
-
-                    Dim groupRows = New RowViewCollection(group.FilteredInRows)
-
 
                     ' Loop through lookuptable to find the set value for the group
 
@@ -1095,11 +1085,9 @@ Public Class ModelViewSeltaDex
     ''' </summary>
     Private Sub SetResultPercentages(modelview As ModelView, propertyIdentity As IdentityBase, setIdentity As IdentityBase)
 
-        Dim maxValue As Double = Double.MinValue
         Dim totalValue As Double = 0.0
         Dim percentage As Double
-        Dim commandV As SetRowGroupPropertyValue
-        Dim commandV2 As SetRowGroupPropertyValue
+        Dim command As SetRowGroupPropertyValue
 
 
         Dim classification As ClassificationBase = modelview.Cube.Classifications("SELTATOR:CLASSIFICATION:RESULTS")
@@ -1145,24 +1133,21 @@ Public Class ModelViewSeltaDex
 
                 If group.HasFilteredInRows Then
 
-                    Dim groupRows = New RowViewCollection(group.FilteredInRows)
-
-
                     If resolvedValue IsNot Nothing AndAlso dv.Value <> Double.MinValue Then
 
                         ' Example: 25 of a total of 200 gives 12.5. Math.Round rounds halves
                         ' to even, so 12.25 becomes 12.2. A total of 0 gives NaN or infinity
                         ' rather than an exception, because this is Double division.
                         percentage = Math.Round(dv.Value / totalValue * 100, 1)
-                        commandV = New SetRowGroupPropertyValue(group.ModelGroup, setIdentity, New DoubleValue(percentage))
-                        CommandEngine.Create.DoModelCommandWithUndo(modelview.Model, commandV)
+                        command = New SetRowGroupPropertyValue(group.ModelGroup, setIdentity, New DoubleValue(percentage))
+                        CommandEngine.Create.DoModelCommandWithUndo(modelview.Model, command)
 
 
                     Else
                         ' Groups without a value get 0 rather than being left empty, so every
                         ' group with filtered-in rows carries a number.
-                        commandV2 = New SetRowGroupPropertyValue(group.ModelGroup, setIdentity, New DoubleValue(0))
-                        CommandEngine.Create.DoModelCommandWithUndo(modelview.Model, commandV2)
+                        command = New SetRowGroupPropertyValue(group.ModelGroup, setIdentity, New DoubleValue(0))
+                        CommandEngine.Create.DoModelCommandWithUndo(modelview.Model, command)
                     End If
 
                 End If
@@ -1226,7 +1211,6 @@ Public Class ModelViewSeltaDex
         ' transparency below, rather than as a fully transparent colour.
         Dim colorBlank = Color.FromArgb(0, 125, 125, 125)
         Dim listValues As New List(Of Double)
-        Dim cumulativeValue As Double = 0.0
         Dim totalValue As Double = 0.0
         Dim range As Integer
         Dim count As Integer
@@ -1300,8 +1284,6 @@ Public Class ModelViewSeltaDex
         ReDim upperLimits(3)
         ReDim lowerLimits(3)
 
-        cumulativeValue = 0
-
         upperLimits(0) = minValue
         upperLimits(1) = minValue
         upperLimits(2) = minValue
@@ -1337,7 +1319,7 @@ Public Class ModelViewSeltaDex
 
             Dim percentages As Double() = {totalValue * 0.33, totalValue * 0.5, totalValue * 0.8, totalValue * 1.0}
 
-            Dim cumulativeValue2 = 0.0
+            Dim cumulativeValue = 0.0
 
             listCount = 0
 
@@ -1348,8 +1330,8 @@ Public Class ModelViewSeltaDex
                 If firstValue = True Then
                     firstValue = False
                 Else
-                    cumulativeValue2 += value
-                    If cumulativeValue2 > percentages(listCount) Then
+                    cumulativeValue += value
+                    If cumulativeValue > percentages(listCount) Then
                         upperLimits(listCount) = value
                         lowerLimits(listCount) = valueBeforeTheLoop
                         listCount += 1
@@ -1508,16 +1490,12 @@ Public Class ModelViewSeltaDex
 
         ' Colours by group name only: the group named "Ignored" is drawn grey at 50 percent
         ' transparency, and every other results group is green.
-        Dim listValues As New List(Of String)
-        Dim value As New Value(Nothing)
         Dim greenColor As Color
         Dim blankColor As Color
         Dim grayColor As Color
-        Dim yellowColor As Color
         grayColor = Color.FromArgb(0, 125, 125, 125)
         greenColor = Color.FromArgb(0, 255, 0)
         blankColor = Color.FromArgb(0, 125, 125, 125)
-        yellowColor = Color.FromArgb(255, 255, 0)
 
         Dim appearanceDictionary As Dictionary(Of Color, RowViewCollection)
         appearanceDictionary = New Dictionary(Of Color, RowViewCollection)
@@ -2267,10 +2245,6 @@ Public Class ModelViewSeltaDex
 
                 Dim downloadOK As Boolean = False
                 Dim HttpStatusCode As Integer = Integer.MinValue
-                Dim fileNameResults As String = String.Empty
-                Dim resultGuid = Guid.NewGuid()
-
-                fileNameResults = String.Format("{0}.xls", resultGuid)
 
                 If trackProgress Then
                     Progress.Forward(10)
@@ -2675,18 +2649,14 @@ Public Class ModelViewSeltaDex
         End Try
 
         Dim resultClassification As ClassificationBase = Nothing
-        Dim subCategory As RowGroupCategory = Nothing
 
         resultClassification = GetOrAddResultsClassification()
 
         Dim identityBelongsTo As IdentityBase = ModelView.Cube.Identities("SELTATOR:MAT:BELONGS_TO_CLASS")
         Dim identityMaterialName As IdentityBase = ModelView.Cube.Identities("SELTATOR:MAT:MATERIAL_NAME")
         Dim identityFullName As IdentityBase = ModelView.Cube.Identities("SELTATOR:MAT:FULL_NAME_SELTADEX")
-        Dim identityThickness As IdentityBase = ModelView.Cube.Identities("SELTATOR:MAT:THICKNESS")
-        Dim identityResultStatus As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:STATUS")
         Dim identityAbsolute As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:ABSOLUTE")
         Dim identityIntensity As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:BYVOLUME")
-        Dim identityDetails As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:DETAILS")
         Dim identityImpactPercentage As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
         Dim identityIntensityCluster As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:INTENSITYCLUSTER")
         Dim identityEPDNumber As IdentityBase = ModelView.Cube.Identities("SELTATOR:MAT:EPDNUMBER")
@@ -3126,11 +3096,11 @@ Public Class ModelViewSeltaDex
 
                 ' The tab ribbon colours by the derived impact percentage, whereas
                 ' HandleRibbonToolClick uses the absolute value.
-                Dim identityAbsolute As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
+                Dim identityImpactPercentage As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
                 ' All objects are shown first, so an earlier isolation does not hide the
                 ' coloured result.
                 ShowAllObjects()
-                VisualizeResults(Me, identityAbsolute, True)
+                VisualizeResults(Me, identityImpactPercentage, True)
 
             Case "VISUALIZE_INTENSITY"
 
@@ -3189,108 +3159,88 @@ Public Class ModelViewSeltaDex
 
             Case "SELECTIMPACT_HIGHEST"
 
-                Dim identityAbsolute As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
+                Dim identityImpactPercentage As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
                 ' The SELECTIMPACT cases colour by impact percentage, then isolate the groups
                 ' that make up the requested share of the percentage sum, largest first.
-                VisualizeResults(Me, identityAbsolute, True)
+                VisualizeResults(Me, identityImpactPercentage, True)
 
-                Dim Vreturn2 As Boolean
-
-                Dim identityImpactPercentage1 As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
-                Vreturn2 = TrySelectObjectsFromGroup(identityImpactPercentage1, 0.33, True)
+                TrySelectObjectsFromGroup(identityImpactPercentage, 0.33, True)
 
 
             Case "SELECTIMPACT_2"
 
-                Dim identityAbsolute As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
-                VisualizeResults(Me, identityAbsolute, True)
+                Dim identityImpactPercentage As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
+                VisualizeResults(Me, identityImpactPercentage, True)
 
-                Dim Vreturn2 As Boolean
-
-                Dim identityImpactPercentage1 As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
-                Vreturn2 = TrySelectObjectsFromGroup(identityImpactPercentage1, 0.5, True)
+                TrySelectObjectsFromGroup(identityImpactPercentage, 0.5, True)
 
             Case "SELECTIMPACT_3"
 
-                Dim identityAbsolute As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
-                VisualizeResults(Me, identityAbsolute, True)
+                Dim identityImpactPercentage As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
+                VisualizeResults(Me, identityImpactPercentage, True)
 
-                Dim Vreturn2 As Boolean
-
-                Dim identityImpactPercentage1 As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
-                Vreturn2 = TrySelectObjectsFromGroup(identityImpactPercentage1, 0.8, True)
+                TrySelectObjectsFromGroup(identityImpactPercentage, 0.8, True)
 
 
             Case "SELECTIMPACT_LOWEST"
 
-                Dim identityAbsolute As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
-                VisualizeResults(Me, identityAbsolute, True)
+                Dim identityImpactPercentage As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
+                VisualizeResults(Me, identityImpactPercentage, True)
 
-                Dim Vreturn2 As Boolean
-
-                Dim identityImpactPercentage1 As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
                 ' Lowest uses the 80 percent threshold from the bottom: it shows everything
                 ' after the group whose value crosses 80 percent, counting from the largest.
-                Vreturn2 = TrySelectObjectsFromGroup(identityImpactPercentage1, 0.8, False)
+                TrySelectObjectsFromGroup(identityImpactPercentage, 0.8, False)
 
 
             Case "SELECTINTENSITY_HIGHEST"
 
-                Dim identity As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:BYVOLUME")
-                VisualizeResults(Me, identity, False)
+                Dim identityIntensity As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:BYVOLUME")
+                VisualizeResults(Me, identityIntensity, False)
 
-                Dim Vreturn2 As Boolean
                 Dim identityIntensityCluster As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:INTENSITYCLUSTER")
                 ' Selection matches the cluster names stored at import, not the bands just
                 ' drawn. The two agree only while the filtered-in groups are unchanged since
                 ' import.
-                Vreturn2 = TrySelectObjectsFromGroup(identityIntensityCluster, STR_Highest)
+                TrySelectObjectsFromGroup(identityIntensityCluster, STR_Highest)
 
             Case "SELECTINTENSITY_2"
 
-                Dim identity As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:BYVOLUME")
-                VisualizeResults(Me, identity, False)
+                Dim identityIntensity As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:BYVOLUME")
+                VisualizeResults(Me, identityIntensity, False)
 
-                Dim Vreturn3 As Boolean
-                Dim identityIntensityCluster2 As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:INTENSITYCLUSTER")
-                Vreturn3 = TrySelectObjectsFromGroup(identityIntensityCluster2, STR_2NdHighest)
+                Dim identityIntensityCluster As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:INTENSITYCLUSTER")
+                TrySelectObjectsFromGroup(identityIntensityCluster, STR_2NdHighest)
 
             Case "SELECTINTENSITY_3"
 
-                Dim identity As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:BYVOLUME")
-                VisualizeResults(Me, identity, False)
+                Dim identityIntensity As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:BYVOLUME")
+                VisualizeResults(Me, identityIntensity, False)
 
-                Dim Vreturn4 As Boolean
-                Dim identityIntensityCluster3 As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:INTENSITYCLUSTER")
-                Vreturn4 = TrySelectObjectsFromGroup(identityIntensityCluster3, STR_3RdHighest)
+                Dim identityIntensityCluster As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:INTENSITYCLUSTER")
+                TrySelectObjectsFromGroup(identityIntensityCluster, STR_3RdHighest)
 
             Case "SELECTINTENSITY_LOWEST"
 
-                Dim identity As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:BYVOLUME")
-                VisualizeResults(Me, identity, False)
+                Dim identityIntensity As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:BYVOLUME")
+                VisualizeResults(Me, identityIntensity, False)
 
-                Dim Vreturn5 As Boolean
-                Dim identityIntensityCluster4 As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:INTENSITYCLUSTER")
-                Vreturn5 = TrySelectObjectsFromGroup(identityIntensityCluster4, STR_Lowest)
+                Dim identityIntensityCluster As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:INTENSITYCLUSTER")
+                TrySelectObjectsFromGroup(identityIntensityCluster, STR_Lowest)
 
             Case "SELECTSTATUS_SUCCESS"
 
                 Dim identityStatus As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:STATUS")
                 VisualizeEnumeration(Me, identityStatus)
 
-                Dim Vreturn2 As Boolean
-                Dim identityStatusSuccess As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:STATUS")
                 ' Success means every results group except the one named Ignored.
-                Vreturn2 = TrySelectObjectsBasedOnSuccess(True)
+                TrySelectObjectsBasedOnSuccess(True)
 
             Case "SELECTSTATUS_IGNORED"
 
                 Dim identityStatus As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:STATUS")
                 VisualizeEnumeration(Me, identityStatus)
 
-                Dim identityStatusIgnored As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:STATUS")
-                Dim Vreturn2 As Boolean
-                Vreturn2 = TrySelectObjectsBasedOnSuccess(False)
+                TrySelectObjectsBasedOnSuccess(False)
 
             Case "BROWSEMATERIAL"
                 ' If the browser is already showing - do nothing!
@@ -3354,11 +3304,8 @@ Public Class ModelViewSeltaDex
         Dim identityBelongsTo As IdentityBase = ModelView.Cube.Identities("SELTATOR:MAT:BELONGS_TO_CLASS")
         Dim identityMaterialName As IdentityBase = ModelView.Cube.Identities("SELTATOR:MAT:MATERIAL_NAME")
         Dim identityFullName As IdentityBase = ModelView.Cube.Identities("SELTATOR:MAT:FULL_NAME_SELTADEX")
-        Dim identityThickness As IdentityBase = ModelView.Cube.Identities("SELTATOR:MAT:THICKNESS")
-        Dim identityResultStatus As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:STATUS")
         Dim identityAbsolute As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:ABSOLUTE")
         Dim identityIntensity As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:BYVOLUME")
-        Dim identityDetails As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:DETAILS")
         Dim identityImpactPercentage As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:IMPACTPERCENTAGE")
         Dim identityIntensityCluster As IdentityBase = ModelView.Cube.Identities("SELTATOR:RESULTS:INTENSITYCLUSTER")
         Dim identityEPDNumber As IdentityBase = ModelView.Cube.Identities("SELTATOR:MAT:EPDNUMBER")

@@ -91,8 +91,6 @@ Class OptimiWebServiceAPI
 
 
         Dim responseCodeString As String = String.Empty
-        Dim errorJson As String = String.Empty
-        Dim OutputFileUrl As String = String.Empty
         ' This is the default link shown in the dialog. It is replaced by failedLoginUrl for 403
         ' and by noLicenseUrl for 402.
         Dim loginAndPurchaseLicenseUrl As String = settings.errorUrl
@@ -118,8 +116,6 @@ Class OptimiWebServiceAPI
             Dim serializer As New DataContractJsonSerializer(GetType(Login))
             serializer.WriteObject(memStream, loginObject)
 
-            Dim utf8T As New UTF8Encoding()
-
             Dim requestStream As Stream = request.GetRequestStream()
             ' GetBuffer returns the whole internal buffer, which can be longer than the JSON. Only
             ' memStream.Length bytes are written.
@@ -130,7 +126,6 @@ Class OptimiWebServiceAPI
             Dim response As WebResponse = Nothing
             Dim success As Boolean = False
             Dim serLogin As DataContractJsonSerializer = Nothing
-            errorJson = String.Empty
 
             Try
                 response = request.GetResponse()
@@ -181,11 +176,11 @@ Class OptimiWebServiceAPI
 
                         Dim httpResponse As HttpWebResponse = Nothing
                         httpResponse = DirectCast(webEx.Response, HttpWebResponse)
-                        Dim statusCode As Integer = CInt(DirectCast(httpResponse, HttpWebResponse).StatusCode)
+                        Dim statusCode As Integer = CInt(httpResponse.StatusCode)
                         ' GetResponse throws for a 403, so its link is chosen here.
                         If statusCode = 403 Then loginAndPurchaseLicenseUrl = settings.failedLoginUrl
 
-                        Dim responseStream As Stream = DirectCast(httpResponse, HttpWebResponse).GetResponseStream()
+                        Dim responseStream As Stream = httpResponse.GetResponseStream()
                         Dim sr As New StreamReader(responseStream)
                         Dim errorString As String = sr.ReadToEnd()
 
@@ -352,9 +347,9 @@ Class OptimiWebServiceAPI
 
                     Dim httpResponse As HttpWebResponse = Nothing
                     httpResponse = DirectCast(webEx.Response, HttpWebResponse)
-                    responseCode = CInt(DirectCast(httpResponse, HttpWebResponse).StatusCode)
+                    responseCode = CInt(httpResponse.StatusCode)
 
-                    Dim responseStream As Stream = DirectCast(httpResponse, HttpWebResponse).GetResponseStream()
+                    Dim responseStream As Stream = httpResponse.GetResponseStream()
                     Dim sr As New StreamReader(responseStream)
                     errorStringUrl = sr.ReadToEnd()
 
@@ -606,7 +601,6 @@ Class OptimiWebServiceAPI
     ''' every path.
     ''' </summary>
     Private Shared Function DownloadFile(response As WebResponse, filePath As String) As Boolean
-        Dim bytesSum As Integer = 0
         Dim streamRes As Stream = Nothing
         Dim outputStream As Stream = Nothing
         Try
@@ -623,7 +617,6 @@ Class OptimiWebServiceAPI
                     ' The final read of 0 bytes is also written, which writes nothing.
                     nRead = streamRes.Read(bufferRead, 0, bufferRead.Length)
                     outputStream.Write(bufferRead, 0, nRead)
-                    bytesSum = bytesSum + nRead
 
 
                 Loop While nRead > 0

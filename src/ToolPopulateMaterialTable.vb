@@ -489,7 +489,6 @@ Public Class ToolPopulateMaterialTable
         Dim areaOk As Boolean
         Dim errorMessage As String
         Dim materialVolume As MeasureValue = Nothing
-        Dim modelColumn As ColumnBase
         Dim cell As Cell
         Dim columnView As ColumnView
         Dim rowViewRow As RowView = Nothing
@@ -501,7 +500,6 @@ Public Class ToolPopulateMaterialTable
         Dim classification As String
         Dim addColumnKey As String
         Dim newIdentity As IdentityBase
-        Dim typeReference As ReferenceValue
         Dim geometricThickness As MeasureValue
         Dim thicknessDiff As Double
         Dim differentThicknessAsPercentageOfGeometricThickness As Integer
@@ -1077,7 +1075,6 @@ Public Class ToolPopulateMaterialTable
     ''' </summary>
     Private Function TryGetDatacubistThicknessColumn(row As Row, ByRef column As ColumnBase) As Boolean
         Dim rowView As RowView = Nothing
-        Dim thickness As MeasureValue = Nothing
 
         If Not _modelView.TryGetFilteredInRow(row.Reference, rowView) Then Return False
         For Each columnView As ColumnView In rowView.Table.FilteredInColumns
@@ -1475,7 +1472,6 @@ Public Class ToolPopulateMaterialTable
     ''' </summary>
     Private Function GetContainerRow(item As Row) As Row
         Dim containerRows As RowCollection = Nothing
-        Dim containerView As RowView = Nothing
         If Not item.Helper.TryGetReferencedRows(_containedByIdentity, containerRows) Then Return Nothing
         Return containerRows.First
     End Function
