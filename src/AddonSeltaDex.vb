@@ -8,9 +8,7 @@ Public Class AddonSeltaDex
     ' Determines the id of the add-on and has to be a unique value.
     Public ReadOnly Property Guid As Guid Implements IIdentifiableModule.Guid
         Get
-            ' This id must stay equal to Constants.ADDON_GUID, since both identify the same
-            ' add-on.
-            Return New Guid("3A11B8A6-F440-4770-9D31-33795B8A69CD")
+            Return New Guid(Constants.ADDON_GUID)
         End Get
     End Property
 

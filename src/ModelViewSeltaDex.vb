@@ -1967,7 +1967,7 @@ Public Class ModelViewSeltaDex
                             tmp = tmp.Replace("IMPORT_FILE_WITH_PATH", ReturnValue)
                             tmp = tmp.Replace("SB_VERSION", Datacubist.simplebim.Developer.Core.Application.Version.ToString)
                             Dim addonVersionInteger As Integer
-                            Dim addonVersion As Datacubist.simplebim.Developer.Core.Version = Broker.Frame.ModuleLoader.GetDesktopAddonInfo(New Guid("3A11B8A6-F440-4770-9D31-33795B8A69CD")).Version
+                            Dim addonVersion As Datacubist.simplebim.Developer.Core.Version = Broker.Frame.ModuleLoader.GetDesktopAddonInfo(New Guid(Constants.ADDON_GUID)).Version
                             addonVersionInteger = addonVersion.Major * 100 * 100 * 100 + addonVersion.Minor * 100 * 100 + addonVersion.Build * 100 + addonVersion.Revision
                             tmp = tmp.Replace("ADDON_VERSION", addonVersionInteger.ToString)
                             tmp = tmp.Replace("TEMPLATE_VERSION", GetTemplateVersion.ToString)

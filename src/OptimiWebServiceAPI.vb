@@ -675,7 +675,7 @@ Class OptimiWebServiceAPI
 
         Dim addonSettingsNode As Datacubist.simplebim.Developer.Core.Settings.SettingsNode
         Dim addonName As String = "SeltaDex®"
-        Dim adonGuid As Guid = New Guid("3A11B8A6-F440-4770-9D31-33795B8A69CD")
+        Dim adonGuid As Guid = New Guid(Constants.ADDON_GUID)
 
         addonSettingsNode = Datacubist.simplebim.Editor.Core.Common.Settings.GetOrAddAddonSettingsNode(addonName, adonGuid)
 
@@ -690,7 +690,7 @@ Class OptimiWebServiceAPI
     Friend Shared Sub TryGetSettings(ByRef userName As String, ByRef password As String)
 
         Dim addonSettingsNode As Datacubist.simplebim.Developer.Core.Settings.SettingsNode = Nothing
-        Dim adonGuid As Guid = New Guid("3A11B8A6-F440-4770-9D31-33795B8A69CD")
+        Dim adonGuid As Guid = New Guid(Constants.ADDON_GUID)
 
         Dim success As Boolean = Datacubist.simplebim.Editor.Core.Common.Settings.TryGetAddonSettingsNode(adonGuid, addonSettingsNode)
 
